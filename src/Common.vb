@@ -54,7 +54,7 @@ Module Common
             ' avo.ini makes ConfigParser throw out of this getter.
             If String.IsNullOrEmpty(_ConnectionString) Then
                 Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-                Dim aviniPath = String.Format("{0}\Fabrikam\Miridor\avo.ini", folder)
+                Dim aviniPath = String.Format("{0}\Top System\Miridor\avo.ini", folder)
                 Dim parser As New ConfigParser(aviniPath)
                 If parser.IsServerAvailable(30000) Then
                     Dim commonHelper As New Global.Miridor.Common.Helper()

@@ -173,6 +173,19 @@ Partial Public NotInheritable Class ThisAddIn
         End Try
     End Function
 
+    ''' <summary>
+    ''' Loads the user's stored settings from HKEY_CURRENT_USER\Software\Top System; a missing value
+    ''' gives Nothing.
+    ''' </summary>
+    Private Sub LoadInitialSettings()
+        Dim subKey As String = "HKEY_CURRENT_USER\Software\Top System"
+        User = Registry.GetValue(subKey, "User", Nothing)
+        Lg = Registry.GetValue(subKey, "Lg", Nothing)
+        SysDep = Registry.GetValue(subKey, "SysDep", Nothing)
+        SysYear = Registry.GetValue(subKey, "SysYear", Nothing)
+        Key = Registry.GetValue(subKey, "Key", Nothing)
+    End Sub
+
     Private Sub ThisAddIn_Shutdown() Handles Me.Shutdown
 
     End Sub
