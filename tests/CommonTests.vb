@@ -8,12 +8,6 @@ Public Class CommonTests
         Assert.Throws(Of ArgumentException)(Function() TraceTitle(New String("x"c, 90), "-"c))
     End Sub
 
-    Private Shared Function Parse(ByVal ini As String) As ConfigParser
-        Dim file As String = Path.GetTempFileName()
-        IO.File.WriteAllText(file, ini)
-        Return New ConfigParser(file)
-    End Function
-
     <Fact>
     Public Sub ConfigParserReadsTheSelectedSection()
         Dim parser = Parse("DataBase=Database2" & vbLf & "[Database1]" & vbLf & "ServerName=other" & vbLf &
