@@ -31,4 +31,32 @@ Public Module StandIn
         Directory.CreateDirectory(folder)
         File.WriteAllText(Path.Combine(folder, "avo.ini"), AvoIni(serverName))
     End Sub
+
+    Public Const SettingsKey As String = "HKEY_CURRENT_USER\Software\Top System"
+
+    ''' <summary>Starts the add-in in the PowerPoint stand-in. Globals takes one add-in a process, as in PowerPoint, so it is emptied first.</summary>
+    Public Function StartAddIn(ByVal presentation As String, Optional ByVal version As String = "16.0") As AddInHost
+        For Each field In {"_ThisAddIn", "_factory", "_ThisRibbonCollection"}
+            GetType(Globals).GetField(field, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Next
+        Dim host As New AddInHost(presentation, version)
+        host.Load(GetType(ThisAddIn).Assembly.Location)
+        Return host
+    End Function
+
+    ''' <summary>Runs action and hands the first dialog of type T that it shows to handle, which closes it; tells whether one showed.</summary>
+    Public Function WithDialog(Of T As Form)(ByVal action As Action, ByVal handle As Action(Of T)) As Boolean
+        Dim shown As Boolean = False
+        Using timer As New Timer With {.Interval = 100}
+            AddHandler timer.Tick, Sub()
+                                       Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                                       If dialog Is Nothing OrElse shown Then Return
+                                       shown = True
+                                       handle(dialog)
+                                   End Sub
+            timer.Start()
+            action()
+        End Using
+        Return shown
+    End Function
 End Module
