@@ -13,7 +13,7 @@ Public Module CommonInfoPowerPoint
     Public _FormName As String
 
     ''' <summary>
-    ''' Any exception returns the literal "Error Hello", which then ends up as the control's text. A
+    ''' Any exception returns the default value, which then ends up as the control's text. A
     ''' DBNull scalar also fails on conversion and lands there.
     ''' </summary>
     Public Function TopMessageV2(ByVal db As Microsoft.Practices.EnterpriseLibrary.Data.Database, ByVal appModule As String, ByVal type As String, ByVal code As String, ByVal lg As String, ByVal value As String, Optional ByVal SqlConnection As String = "TopPortal") As String
@@ -46,7 +46,7 @@ Public Module CommonInfoPowerPoint
                 Return result
             End If
         Catch ex As Exception
-            Return "Error Hello"
+            Return value
         End Try
 
     End Function

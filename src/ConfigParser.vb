@@ -42,9 +42,9 @@ Public Class ConfigParser
                     currentDatabase = Nothing
                 End If
             ElseIf currentDatabase IsNot Nothing Then
-                ' Lines with more than one '=' are dropped, so a value that contains '=' is
-                ' ignored. Keys are case-insensitive; values are kept as written.
-                Dim keyValue = line.Split("="c)
+                ' The key ends at the first '=', so a value may contain '='. Keys are
+                ' case-insensitive; values are kept as written.
+                Dim keyValue = line.Split({"="c}, 2)
 
                 If keyValue.Length = 2 Then
                     Dim key = keyValue(0).Trim().ToLower()

@@ -237,15 +237,16 @@ Partial Public NotInheritable Class ThisAddIn
     End Sub
     Private Sub ShowSaveIntradoc()
         Try
-            ' With no presentation open this property raises an error, which the catch swallows,
-            ' so the button then does nothing.
+            ' With no presentation open this property raises an error, which the catch shows to
+            ' the user.
             Dim docToSave As Object = Globals.ThisAddIn.Application.ActivePresentation
             ' The arguments are positional. Save passes the Windows logon name from us_code, while
             ' open passes the User property.
             Dim f As New Intradoc.FrmSaveDoc("", us_code, "powerpoint", SysDep, SysYear, Lg, docToSave, False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, False)
             f.ShowDialog()
+            f.Dispose()
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -259,8 +260,9 @@ Partial Public NotInheritable Class ThisAddIn
             ' dialog closes.
             AddHandler f.FormClosed, AddressOf OpenIntraClosed
             f.ShowDialog()
+            f.Dispose()
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -268,14 +270,17 @@ Partial Public NotInheritable Class ThisAddIn
     Private Sub OpenIntraClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs)
         Try
             Dim f As Intradoc.FrmOpenDoc = CType(sender, Intradoc.FrmOpenDoc)
+            ' No path is chosen when the dialog is cancelled.
+            If String.IsNullOrEmpty(f.FullPath) Then Return
             Dim proc As New Process
-            ' The path is started through its file association. If it is empty or invalid,
-            ' Process.Start throws, and the catch swallows the error.
+            ' The path is started through its file association. If it is invalid,
+            ' Process.Start throws, and the catch shows the error.
             proc.StartInfo.FileName = f.FullPath
             proc.Start()
+            proc.Dispose()
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub

@@ -58,7 +58,14 @@ Public Class AddInTests
         Dim host As AddInHost = StartAddIn(deck)
         Assert.True(WithDialog(Of FrmSaveDoc)(Sub() host.Click("btSaveIntradoc"), Sub(f) f.AcceptButton.PerformClick()))
         Assert.Equal("slides", File.ReadAllText(Path.Combine(store, "deck.pptx")))
-        Assert.False(WithDialog(Of FrmSaveDoc)(Sub() StartAddIn("").Click("btSaveIntradoc"), Sub(f) f.Close()))
+        Dim shown As Form = Nothing
+        Assert.True(WithDialog(Of Form)(Sub() StartAddIn("").Click("btSaveIntradoc"),
+                                        Sub(f)
+                                            shown = f
+                                            f.Close()
+                                        End Sub))
+        ' With no presentation, the add-in's message box (titled with its assembly name) shows instead of the save dialog.
+        Assert.Equal("MiridorAddinsPowerPoint", shown.Text)
     End Sub
 
     <Fact>

@@ -17,7 +17,7 @@ Public Class CommonTests
         Assert.Equal("127.0.0.1", parser.DefaultServerName)
         Assert.Equal("Miridor", parser.DefaultDatabase.Database)
         Assert.False(parser.DefaultDatabase.IntegratedLogin)
-        Assert.Null(parser.DefaultDatabase.LogPass)
+        Assert.Equal("a=b", parser.DefaultDatabase.LogPass)
         Assert.True(Parse("[Database1]" & vbLf & "IntegratedLogin=1").Databases(0).IntegratedLogin)
         Assert.True(parser.IsServerAvailableBis())
     End Sub

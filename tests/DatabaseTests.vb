@@ -12,10 +12,10 @@ Public Class DatabaseTests
     End Function
 
     <Fact>
-    Public Sub TopMessageV2ReturnsTheStoredMessageTheDefaultOrErrorHello()
+    Public Sub TopMessageV2ReturnsTheStoredMessageOrTheDefault()
         Assert.Equal("Save to Intradoc", TopMessageV2(Db(Server), "Ribbon", "Save", "Save", "EN", ""))
         Assert.Equal("Default", TopMessageV2(Db(Server), "Ribbon", "Save", "Save", "DE", "Default"))
-        Assert.Equal("Error Hello", TopMessageV2(Db(ClosedServer), "Ribbon", "Save", "Save", "EN", ""))
+        Assert.Equal("Default", TopMessageV2(Db(ClosedServer), "Ribbon", "Save", "Save", "EN", "Default"))
     End Sub
 
     <Fact>
