@@ -54,8 +54,8 @@ Module Common
             ' avo.ini makes ConfigParser throw out of this getter.
             If String.IsNullOrEmpty(_ConnectionString) Then
                 Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-                Dim aviniPath = String.Format("{0}\Top System\Miridor\avo.ini", folder)
-                Dim parser As New ConfigParser(aviniPath)
+                Dim avoIniFile = String.Format("{0}\Top System\Miridor\avo.ini", folder)
+                Dim parser As New ConfigParser(avoIniFile)
                 If parser.IsServerAvailable(30000) Then
                     Dim commonHelper As New Global.Miridor.Common.Helper()
                     _ConnectionString = commonHelper.ConnectionString

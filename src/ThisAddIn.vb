@@ -253,7 +253,7 @@ Partial Public NotInheritable Class ThisAddIn
 
     Private Sub ShowOpenIntradoc()
         Try
-            Dim docToSave As Object = Globals.ThisAddIn.Application.ActiveWindow
+            Dim activeWindow As Object = Globals.ThisAddIn.Application.ActiveWindow
             ' The last argument is a semicolon-separated list of extensions to offer.
             Dim f As New Intradoc.FrmOpenDoc(User, "powerpoint", SysDep, SysYear, Lg, Nothing, ".ppt;.pptx")
             ' The handler is attached before ShowDialog because the file is opened only after the
