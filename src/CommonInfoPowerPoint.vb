@@ -29,8 +29,7 @@ Public Module CommonInfoPowerPoint
             End Try
 
             If result Is String.Empty Then
-                Dim cn As New SqlConnection
-                Dim cmd As New SqlCommand
+                Dim cmd As SqlCommand
                 Dim sStoredProcName As String = "[dbo].[sp_PortalTopMessage]"
 
                 cmd = _Db.GetStoredProcCommand(sStoredProcName)
@@ -81,17 +80,14 @@ Public Module CommonInfoPowerPoint
     Public Sub TranslateSubControlPanel(ByVal c As TableLayoutPanel)
 
         Dim arr As String() = {"Button", "Label", "CheckBox", "TableLayoutPanel"}
-        Dim iMax As Integer = c.ColumnCount
-        Dim jMax As Integer = c.RowCount
 
         Dim ctls = From ctl As Control In (c.Controls).Cast(Of Object)
-                             Where arr.Contains(ctl.GetType().Name.ToString())
+                             Where arr.Contains(ctl.GetType().Name)
                              Select ctl
 
 
         For Each ctl As Control In ctls
-            If arr.Contains(ctl.GetType().Name.ToString()) Then
-                Dim pos As TableLayoutPanelCellPosition = c.GetCellPosition(ctl)
+            If arr.Contains(ctl.GetType().Name) Then
                 ' Only TableLayoutPanels that have children recurse; an empty nested panel gets
                 ' its own Text looked up.
                 If ctl.HasChildren And ctl.GetType().Name = "TableLayoutPanel" Then
@@ -100,7 +96,7 @@ Public Module CommonInfoPowerPoint
                     ' Here the module key is form name + "_Control" with the short type name and
                     ' the current text as default. TranslateControls uses "Control" with the full
                     ' type name and an empty default, so database rows must match each path.
-                    ctl.Text = TopMessageV2(_Db, _FormName & "_Control", ctl.GetType().Name.ToString(), ctl.Name, _Lg, ctl.Text, "TopPortal")
+                    ctl.Text = TopMessageV2(_Db, _FormName & "_Control", ctl.GetType().Name, ctl.Name, _Lg, ctl.Text, "TopPortal")
                 End If
             End If
 
